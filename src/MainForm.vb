@@ -44,6 +44,10 @@ Partial Public Class MainForm
     ''' because a program runs.
     ''' </summary>
     Private CloseP As Boolean
+    ''' <summary>
+    ''' The tree of the PLC's parts, shown in GroupBox3.
+    ''' </summary>
+    Public TreeView1 As New TreeView
     Private Sub MainForm_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         If DesignMode Then Exit Sub
         ' Only English triggers a switch at load; any other language keeps the layout from the

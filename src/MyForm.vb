@@ -12,7 +12,7 @@ Public Class MyForm
 
     End Sub
     
-    Public Shared Function SetLanguage(ByVal Language As LanguageEnum, ByVal frm As MyForm) As Boolean
+    Public Shared Function SetLanguage(ByVal Language As LanguageEnum, ByVal frm As Form) As Boolean
         Try
             Select Case Language
                 Case LanguageEnum.英文
