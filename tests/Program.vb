@@ -60,6 +60,24 @@ Public Module Program
     End Function
 
     ''' <summary>
+    ''' Waits for the program's message box and clicks its button Answer; returns the box's text.
+    ''' </summary>
+    Public Function Answer(ButtonText As String) As String
+        Dim box = WaitFor(Function() Application.OpenForms.OfType(Of Form).FirstOrDefault(Function(f) f.GetType().Name = "MessageBoxForm"))
+        Return CStr(box.Invoke(Function()
+                                   box.Controls.OfType(Of Button).First(Function(b) b.Text = ButtonText).PerformClick()
+                                   Return box.Controls.OfType(Of Label).Select(Function(l) l.Text).FirstOrDefault()
+                               End Function))
+    End Function
+
+    ''' <summary>
+    ''' True while the main window is open.
+    ''' </summary>
+    Public Function IsOpen() As Boolean
+        Return Application.OpenForms.OfType(Of MainForm).Any()
+    End Function
+
+    ''' <summary>
     ''' Closes the main window the way another program asks it to, and waits until it is gone.
     ''' </summary>
     Public Sub StopProgram(form As MainForm)

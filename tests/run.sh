@@ -2,7 +2,7 @@
 # Builds the program and its tests, then runs the tests under Mono and Xvfb.
 set -euo pipefail
 cd "$(dirname "$0")"
-dotnet build PLCAP.Tests.vbproj -nologo -v q -c Debug
+dotnet build PLCAP.Tests.vbproj -nologo -v q -c Debug -clp:ErrorsOnly
 out=bin/Debug/net48
 runner=$(ls -d "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/2.9.3/tools/net48)/xunit.console.exe
 log=$(mktemp)
