@@ -11,6 +11,7 @@ Public Class StartTests
             Dim first = CLng(form.Invoke(Function() form.CycleCounter1.Text))
             Threading.Thread.Sleep(100)
             form.Invoke(Sub()
+                            Assert.StartsWith("PLCAP版本号:1.0.0", form.Text)
                             Assert.Equal("Communicating", form.CommunicatStatus.Text)
                             Assert.Equal("Communicating", form.EngineStatus.Text)
                             Assert.True(CLng(form.CycleCounter1.Text) > first)
