@@ -6,7 +6,7 @@ Public Class LK3000
     Sub New(Com As Integer)
         MyBase.New()
         Me.ReturnDelay = 100
-        Me.PortName = "串口" & Com
+        Me.PortName = "COM" & Com
         AddHandler Me.DataReceived, AddressOf MyDataReceived
         AddHandler Me.ErrorReceived, AddressOf MyErrorReceived
     End Sub

@@ -4,10 +4,12 @@ set -euo pipefail
 cd "$(dirname "$0")"
 dotnet build PLCAP.Tests.vbproj -nologo -v q -c Debug
 out=bin/Debug/net48
+# The pty shim that lets Mono's SerialPort open the stand-in devices' ptys (stubs/SerialLine).
+gcc -shared -fPIC -o "$out/ptyshim.so" ../stubs/SerialLine/ptyshim.c -ldl
 runner=$(ls -d "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/2.9.3/tools/net48)/xunit.console.exe
 log=$(mktemp)
 set +e
-xvfb-run -a mono "$runner" "$out/PLCAP.Tests.dll" -noshadow -parallel none "$@" 2>&1 | tee "$log"
+xvfb-run -a env LD_PRELOAD="$PWD/$out/ptyshim.so" mono "$runner" "$out/PLCAP.Tests.dll" -noshadow -parallel none "$@" 2>&1 | tee "$log"
 rc=${PIPESTATUS[0]}
 set -e
 # The plain closing line: N passed, N failed.

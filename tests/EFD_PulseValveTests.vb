@@ -1,0 +1,62 @@
+''' <summary>
+''' EFD_PulseValve on the stand-in valve controller, over a serial line whose pump raises DataReceived.
+''' </summary>
+Public Class EFD_PulseValveTests
+    Implements IDisposable
+    Private ReadOnly Valve As New EFD_PulseValve(3)
+    Private ReadOnly Line As New SerialLine(Valve, True)
+    Private ReadOnly Controller As New EfdController(Line) With {.Mode = 2, .Power = True, .OnTime = 0.5, .OffTime = 1.5,
+        .Stroke = 250, .Shots = 1234, .Heater = True, .SetTemp = 35, .Temp = 34.5, .ManifoldTemp = 33}
+
+    Public Sub New()
+        Assert.True(Valve.SerialPort_Open())
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Valve.SerialPort_Close()
+        Line.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub InitReadsValveAndHeaterStatus()
+        Assert.True(Valve.Init())
+        Assert.Equal(EFD_PulseValve.ModeType.Purege, Valve.Mode)
+        Assert.True(Valve.PowerON)
+        Assert.Equal({0.5, 2, 1.5, 500}, {Valve.ON_Time, Valve.Cycle, Valve.OFF_Time, Valve.Frequency})
+        Assert.Equal(250US, Valve.Stroke)
+        Assert.Equal(1234UI, Valve.ShotsCount)
+        Assert.Equal(EFD_PulseValve.HeaterStatusType.使能, Valve.HeaterStatus)
+        Assert.Equal({35, 34.5, 33}, {Valve.TemperatureSV, Valve.Temperature, Valve.StackTemperature})
+        Assert.False(Valve.ALM)
+    End Sub
+
+    <Fact>
+    Public Sub SettingsShowInTheNextStatus()
+        Assert.True(Valve.SetMode(EFD_PulseValve.ModeType.Continuous))
+        Assert.True(Valve.SetON_Time(1.25))
+        Assert.True(Valve.SetHeaterTem(40.5))
+        Valve.Mode = 0 : Valve.ON_Time = 0 : Valve.TemperatureSV = 0
+        Assert.True(Valve.Init())
+        Assert.Equal(EFD_PulseValve.ModeType.Continuous, Valve.Mode)
+        Assert.Equal({1.25, 40.5}, {Valve.ON_Time, Valve.TemperatureSV})
+    End Sub
+
+    <Fact>
+    Public Sub ReadyAlarmReadsTheControllersAlarm()
+        Controller.Alarm = "LOW PRESSURE"
+        Dim alarm = ""
+        Assert.True(Valve.ReadyAlarm(alarm))
+        Assert.Contains("LOW PRESSURE", alarm)
+    End Sub
+
+    <Fact>
+    Public Sub NoAnswerGivesFalseAndAlarm()
+        Dim mute As New EFD_PulseValve(4)
+        Using New SerialLine(mute, True)
+            Assert.True(mute.SerialPort_Open())
+            Assert.False(mute.Init())
+            Assert.True(mute.ALM)
+            mute.SerialPort_Close()
+        End Using
+    End Sub
+End Class
