@@ -20,6 +20,7 @@ Public Class LK3000Tests
 
     <Fact>
     Public Sub ReadsBothOutputs()
+        Assert.Equal("COM4", Sensor.PortName)
         Assert.Equal(LK3000.ErrType.成功, Sensor.Read_Value(Out1, Out2))
         Assert.Equal({1.25, -0.5}, {Out1, Out2})
     End Sub
