@@ -9,7 +9,7 @@ Public MustInherit Class SqlDataTableBase
         ' Fill and DelAll on one instance run one at a time under Lock.
         SyncLock (Lock)
             Dim res = String.Empty
-            Dim con = New SqlConnection(PLC.ConnectionString)
+            Dim con = New SqlConnection(PlcConfig.ConnectionString)
             ' The last column gets no trailing comma: id, name, img gives "id,name,img".
             For i = 0 To Columns.Count - 1
                 If i = Columns.Count - 1 Then
@@ -39,7 +39,7 @@ Public MustInherit Class SqlDataTableBase
 
     Public Function DelAll() As Boolean
         SyncLock (Lock)
-            Dim con = New SqlConnection(PLC.ConnectionString)
+            Dim con = New SqlConnection(PlcConfig.ConnectionString)
             Dim tmp = "delete from " + TableName + " where id=id" + TableName
             Dim com = New SqlCommand(tmp, con)
             Try

@@ -23,7 +23,7 @@ Public Class YieldLog_db
     ''' <param name="Date">日期</param>
     Public Function FillBy([Date] As DateTime) As Boolean
         SyncLock Lock
-            Dim con As New SqlConnection(PLC.ConnectionString)
+            Dim con As New SqlConnection(PlcConfig.ConnectionString)
             Dim cmdText As String = "SELECT * FROM " & TableName & " WHERE Time = @Date"
             Dim DataAdapter As New SqlDataAdapter(cmdText, con)
             ' Only the date part is sent, so a time of 13:45 becomes 00:00 of that day.
@@ -47,7 +47,7 @@ Public Class YieldLog_db
     End Function
     Public Function Add([Date] As DateTime, Data As String) As Boolean
         SyncLock Lock
-            Dim con As New SqlConnection(PLC.ConnectionString)
+            Dim con As New SqlConnection(PlcConfig.ConnectionString)
             Dim cmdText As String = "INSERT INTO " & TableName & " ("
             ' Columns are listed in table order and must line up with VALUES (@Date, @Data), 時間
             ' then 資料. The closing ") " is added only at the last column, so that column must not
@@ -81,7 +81,7 @@ Public Class YieldLog_db
     End Function
     Public Function Update([Date] As DateTime, Data As String) As Boolean
         SyncLock Lock
-            Dim con As New SqlConnection(PLC.ConnectionString)
+            Dim con As New SqlConnection(PlcConfig.ConnectionString)
             Dim cmdText As String = "UPDATE " & TableName & " SET 資料 = @Data WHERE 時間 = @Date"
             Dim cmd As New SqlCommand(cmdText, con)
             cmd.Parameters.AddWithValue("@Data", If(Data, String.Empty))
