@@ -181,11 +181,11 @@ Public Class FP_Server : Inherits SerialPort
                                     PlcMemory.R(cb.Addr) = CInt(Ack_Str.Substring(13 + i * 5, 1))
                                 Case "\"
                                     cb.Addr = CInt(Ack_Str.Substring(9 + i * 5, 4))
-                                    StrIn = Math.Abs(CInt(PlcMemory.T(cb.CH).Out))
+                                    StrIn = Math.Abs(CInt(PlcMemory.T(cb.Addr).Out))
                                     PlcMemory.T(cb.Addr).Out = CInt(Ack_Str.Substring(13 + i * 5, 1))
                                 Case "]"
                                     cb.Addr = CInt(Ack_Str.Substring(9 + i * 5, 4))
-                                    StrIn = Math.Abs(CInt(PlcMemory.C(cb.CH).Out))
+                                    StrIn = Math.Abs(CInt(PlcMemory.C(cb.Addr).Out))
                                     PlcMemory.C(cb.Addr).Out = CInt(Ack_Str.Substring(13 + i * 5, 1))
                             End Select
                         Next

@@ -110,7 +110,6 @@ Public Module Module1
     ''' </summary>
     Public Structure CHData
         Public Addr As Double
-        Public CH As Integer
     End Structure
 
     ''' <summary>

@@ -3,7 +3,9 @@
 ' (ptyshim.c, preloaded, lets Mono set its modem lines and parity there). The device end hands on
 ' what the program sends and sends the device's answers. Mono never raises DataReceived: for drivers
 ' whose replies arrive through that event, a pump raises it through Mono's own raiser while bytes
-' wait.
+' wait. Mono has no ReceivedBytesThreshold (it throws NotImplementedException): TakeThreshold patches
+' its setter, with the served Harmony, to take the value and do nothing, as the pump raises the event
+' for any count.
 Imports System.IO.Ports
 Imports System.Reflection
 Imports System.Threading
@@ -48,6 +50,21 @@ Public Class SerialLine
         Start(AddressOf Listen)
         If Pump Then Start(Sub() Raise(Port))
     End Sub
+
+    ''' <summary>
+    ''' Lets a driver that sets ReceivedBytesThreshold (FP_Server) be made under Mono; call it first.
+    ''' </summary>
+    Public Shared Sub TakeThreshold()
+        Dim setter = GetType(SerialPort).GetProperty("ReceivedBytesThreshold").GetSetMethod()
+        Dim harmony As New HarmonyLib.Harmony("SerialLine")
+        If HarmonyLib.Harmony.GetPatchInfo(setter) Is Nothing Then
+            harmony.Patch(setter, New HarmonyLib.HarmonyMethod(GetType(SerialLine).GetMethod("Take", BindingFlags.Static Or BindingFlags.NonPublic)))
+        End If
+    End Sub
+
+    Private Shared Function Take() As Boolean
+        Return False
+    End Function
 
     Private Sub Start(Work As ThreadStart)
         Dim worker As New Thread(Work) With {.IsBackground = True}

@@ -1,8 +1,11 @@
-/* Stand-in for a serial port's modem lines and parity on a pty, preloaded into the tests' mono. A
-   pty refuses the modem-line ioctls that Mono's SerialPort uses to set DTR and RTS, and it drops
-   the parity and character size bits, which glibc's tcsetattr then reports as EINVAL. On a pty
-   slave, the modem-line ioctls succeed here and keep the lines' bits per descriptor, and such a
-   tcsetattr, whose other settings the pty took, succeeds. Every other call goes through unchanged. */
+/* Stand-in for a serial port's modem lines, parity and sent output on a pty, preloaded into the
+   tests' mono. A pty refuses the modem-line ioctls that Mono's SerialPort uses to set DTR and RTS,
+   and it drops the parity and character size bits, which glibc's tcsetattr then reports as EINVAL.
+   On a pty slave, the modem-line ioctls succeed here and keep the lines' bits per descriptor, and
+   such a tcsetattr, whose other settings the pty took, succeeds. On Windows a port's Write returns
+   once the bytes are sent, so a DiscardOutBuffer right after it drops nothing; a pty keeps them
+   until the device end reads, so tcflush leaves a pty slave's output alone. Every other call goes
+   through unchanged. */
 #define _GNU_SOURCE
 #include <dlfcn.h>
 #include <errno.h>
@@ -53,4 +56,17 @@ int tcsetattr(int fd, int action, const struct termios *t)
 		return 0;
 	errno = e;
 	return rc;
+}
+
+int tcflush(int fd, int queue)
+{
+	static int (*real)(int, int);
+	if (!real)
+		real = (int (*)(int, int))dlsym(RTLD_NEXT, "tcflush");
+	if (queue != TCIFLUSH && pty(fd)) {
+		if (queue == TCOFLUSH)
+			return 0;
+		queue = TCIFLUSH;
+	}
+	return real(fd, queue);
 }
