@@ -422,7 +422,7 @@ Public Class RS485
     End Function
 
     Private Shared Function CRC_OUT(ByVal command As String, ByVal Str As String) As Boolean
-        If command <> Str & vbCr Then
+        If command <> Str Then
             Return False
         Else
             If CRC(Str) = False Then '检查接收状态
@@ -652,8 +652,8 @@ Public Class RS485
                 End If
             Loop
             ALM = False
-            ' A write counts as done only when the reply, with a CR appended, equals the frame
-            ' sent and also passes the checksum check.
+            ' A write counts as done only when the reply equals the frame sent and also passes
+            ' the checksum check.
             If CRC_OUT(CRC_Str, Ack_Str) = True Then
                 Return True
             Else

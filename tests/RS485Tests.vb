@@ -63,14 +63,14 @@ Public Class RS485Tests
 
     <Fact>
     Public Sub AWrittenSetValueIsReadBack()
-        Port.Write_Data(1, RS485.Command_Addr.SV, 250)
+        Assert.True(Port.Write_Data(1, RS485.Command_Addr.SV, 250))
         Assert.True(Port.Read_Data(1, RS485.Command_Addr.SV, Value, True))
         Assert.Equal(250, Value)
     End Sub
 
     <Fact>
     Public Sub ACoilWriteSwitchesTheCoil()
-        Port.Write_Data_Bit(1, RS485.Command_Addr.控制执行停止, RS485.Bit_OnOff.ToOn)
+        Assert.True(Port.Write_Data_Bit(1, RS485.Command_Addr.控制执行停止, RS485.Bit_OnOff.ToOn))
         Assert.True(Controller.Coils(RS485.Command_Addr.控制执行停止))
         Port.Write_Data_Bit(1, RS485.Command_Addr.控制执行停止, RS485.Bit_OnOff.To_Off)
         Assert.False(Controller.Coils(RS485.Command_Addr.控制执行停止))
