@@ -148,13 +148,13 @@ Public Class FP_Server : Inherits SerialPort
                             DI = Ack_Str.Substring(8 + i * 5, 1)
                             Select Case DI
                                 Case "X"
-                                    cb.Addr = CInt(Ack_Str.Substring(9 + i * 5, 3)) + CInt("&H" & Ack_Str.Substring(11, 1)) / 100
+                                    cb.Addr = CInt(Ack_Str.Substring(9 + i * 5, 3)) + CInt("&H" & Ack_Str.Substring(12 + i * 5, 1)) / 100
                                     StrIn = StrIn & Math.Abs(CInt(PlcMemory.X(cb.Addr)))
                                 Case "Y"
-                                    cb.Addr = CInt(Ack_Str.Substring(9 + i * 5, 3)) + CInt("&H" & Ack_Str.Substring(11, 1)) / 100
+                                    cb.Addr = CInt(Ack_Str.Substring(9 + i * 5, 3)) + CInt("&H" & Ack_Str.Substring(12 + i * 5, 1)) / 100
                                     StrIn = StrIn & Math.Abs(CInt(PlcMemory.Y(cb.Addr)))
                                 Case "R"
-                                    cb.Addr = CInt(Ack_Str.Substring(9 + i * 5, 3)) + CInt("&H" & Ack_Str.Substring(11, 1)) / 100
+                                    cb.Addr = CInt(Ack_Str.Substring(9 + i * 5, 3)) + CInt("&H" & Ack_Str.Substring(12 + i * 5, 1)) / 100
                                     StrIn = StrIn & Math.Abs(CInt(PlcMemory.R(cb.Addr)))
                                 Case "\"
                                     cb.Addr = CInt(Ack_Str.Substring(9 + i * 5, 4))
@@ -168,25 +168,25 @@ Public Class FP_Server : Inherits SerialPort
                         Write_Data(StrIn)
                     Case Ack_Str.Contains("WCM")
                         For i As Integer = 0 To CInt(Ack_Str.Substring(7, 1)) - 1
-                            DI = Ack_Str.Substring(8 + i * 5, 1)
+                            DI = Ack_Str.Substring(8 + i * 6, 1)
                             Select Case DI
                                 Case "X"
-                                    cb.Addr = CInt(Ack_Str.Substring(9 + i * 5, 3)) + CInt("&H" & Ack_Str.Substring(11, 1)) / 100
-                                    PlcMemory.X(cb.Addr) = CInt(Ack_Str.Substring(13 + i * 5, 1))
+                                    cb.Addr = CInt(Ack_Str.Substring(9 + i * 6, 3)) + CInt("&H" & Ack_Str.Substring(12 + i * 6, 1)) / 100
+                                    PlcMemory.X(cb.Addr) = CInt(Ack_Str.Substring(13 + i * 6, 1))
                                 Case "Y"
-                                    cb.Addr = CInt(Ack_Str.Substring(9 + i * 5, 3)) + CInt("&H" & Ack_Str.Substring(11, 1)) / 100
-                                    PlcMemory.Y(cb.Addr) = CInt(Ack_Str.Substring(13 + i * 5, 1))
+                                    cb.Addr = CInt(Ack_Str.Substring(9 + i * 6, 3)) + CInt("&H" & Ack_Str.Substring(12 + i * 6, 1)) / 100
+                                    PlcMemory.Y(cb.Addr) = CInt(Ack_Str.Substring(13 + i * 6, 1))
                                 Case "R"
-                                    cb.Addr = CInt(Ack_Str.Substring(9 + i * 5, 3)) + CInt("&H" & Ack_Str.Substring(11, 1)) / 100
-                                    PlcMemory.R(cb.Addr) = CInt(Ack_Str.Substring(13 + i * 5, 1))
+                                    cb.Addr = CInt(Ack_Str.Substring(9 + i * 6, 3)) + CInt("&H" & Ack_Str.Substring(12 + i * 6, 1)) / 100
+                                    PlcMemory.R(cb.Addr) = CInt(Ack_Str.Substring(13 + i * 6, 1))
                                 Case "\"
-                                    cb.Addr = CInt(Ack_Str.Substring(9 + i * 5, 4))
+                                    cb.Addr = CInt(Ack_Str.Substring(9 + i * 6, 4))
                                     StrIn = Math.Abs(CInt(PlcMemory.T(cb.Addr).Out))
-                                    PlcMemory.T(cb.Addr).Out = CInt(Ack_Str.Substring(13 + i * 5, 1))
+                                    PlcMemory.T(cb.Addr).Out = CInt(Ack_Str.Substring(13 + i * 6, 1))
                                 Case "]"
-                                    cb.Addr = CInt(Ack_Str.Substring(9 + i * 5, 4))
+                                    cb.Addr = CInt(Ack_Str.Substring(9 + i * 6, 4))
                                     StrIn = Math.Abs(CInt(PlcMemory.C(cb.Addr).Out))
-                                    PlcMemory.C(cb.Addr).Out = CInt(Ack_Str.Substring(13 + i * 5, 1))
+                                    PlcMemory.C(cb.Addr).Out = CInt(Ack_Str.Substring(13 + i * 6, 1))
                             End Select
                         Next
                         StrIn = Head & (Station \ 10) & (Station Mod 10) & "WCC"

@@ -62,10 +62,9 @@ Public Class FP_ServerTests
         Assert.Equal("01WCC", Send("%01#WCSR010A1"))
         Assert.True(PlcMemory.R(10.1))
         Assert.Equal("01RCC1", Send("%01#RCSR010A"))
-        Assert.Equal("01WCC", Send("%01#WCM1R01111"))
-        Assert.Equal("01WCC", Send("%01#WCM1\00051"))
-        Assert.True(PlcMemory.T(5).Out)
-        Assert.Equal("01RCC1011", Send("%01#RCM4X0011R0121R0111\0005"))
+        Assert.Equal("01WCC", Send("%01#WCM3X00211R01211\00051"))
+        Assert.Equal({True, True, True}, {PlcMemory.X(2.01), PlcMemory.R(12.01), PlcMemory.T(5).Out})
+        Assert.Equal("01RCC11011", Send("%01#RCM5X0011R010AR0100X0021\0005"))
     End Sub
 
     <Fact>
