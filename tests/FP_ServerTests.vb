@@ -10,7 +10,6 @@ Public Class FP_ServerTests
     Private ReadOnly Server As New FP_Server(7)
     Private ReadOnly Line As New SerialLine(Server, True)
     Private ReadOnly Replies As New BlockingCollection(Of String)
-    Private Input As String = ""
 
     Shared Sub New()
         SerialLine.TakeThreshold()
@@ -18,21 +17,14 @@ Public Class FP_ServerTests
 
     Public Sub New()
         PlcMemory.PLCRun = True
-        AddHandler Line.Received, AddressOf Receive
+        Line.TextEnd = vbCrLf
+        AddHandler Line.ReceivedText, AddressOf Replies.Add
         Assert.True(Server.SerialPort_Open())
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Server.SerialPort_Close()
         Line.Dispose()
-    End Sub
-
-    Private Sub Receive(Bytes As Byte())
-        Input &= Text.Encoding.ASCII.GetString(Bytes)
-        Do While Input.Contains(vbCrLf)
-            Replies.Add(Input.Substring(0, Input.IndexOf(vbCrLf)))
-            Input = Input.Substring(Input.IndexOf(vbCrLf) + 2)
-        Loop
     End Sub
 
     Private Shared Function Bcc(Frame As String) As String

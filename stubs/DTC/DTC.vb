@@ -15,20 +15,15 @@ Public Class DTC
     ''' </summary>
     Public BadChecksum As Boolean
     Private ReadOnly Line As SerialLine
-    Private Input As String = ""
 
     Public Sub New(Line As SerialLine)
         Me.Line = Line
-        AddHandler Line.Received, AddressOf Receive
+        Line.TextEnd = vbCr
+        AddHandler Line.ReceivedText, AddressOf Receive
     End Sub
 
-    Private Sub Receive(Bytes As Byte())
-        Input &= Text.Encoding.ASCII.GetString(Bytes)
-        Do While Input.Contains(vbCr)
-            Dim frame = Input.Substring(0, Input.IndexOf(vbCr))
-            Input = Input.Substring(frame.Length + 1)
-            If frame.Contains(":") Then Answer(frame.Substring(frame.LastIndexOf(":") + 1))
-        Loop
+    Private Sub Receive(Frame As String)
+        If Frame.Contains(":") Then Answer(Frame.Substring(Frame.LastIndexOf(":") + 1))
     End Sub
 
     Private Sub Answer(Hex As String)

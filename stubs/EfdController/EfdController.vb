@@ -25,22 +25,15 @@ Public Class EfdController
 
     Private Shared ReadOnly Modes As String() = {"", "TIMED", "PURGE", "CONTINUOS"}
     Private ReadOnly Line As SerialLine
-    Private Input As String = ""
 
     Public Sub New(Line As SerialLine)
         Me.Line = Line
-        AddHandler Line.Received, AddressOf Receive
+        AddHandler Line.ReceivedText, AddressOf Receive
     End Sub
 
-    Private Sub Receive(Bytes As Byte())
-        Input &= System.Text.Encoding.ASCII.GetString(Bytes)
-        Dim eol = Input.IndexOf(vbLf)
-        Do While eol >= 0
-            Dim command = Input.Substring(0, eol).Trim()
-            Input = Input.Substring(eol + 1)
-            If command <> "" Then Line.Send(vbCrLf & Answer(command) & vbCrLf & "IO>")
-            eol = Input.IndexOf(vbLf)
-        Loop
+    Private Sub Receive(Text As String)
+        Dim command = Text.Trim()
+        If command <> "" Then Line.Send(vbCrLf & Answer(command) & vbCrLf & "IO>")
     End Sub
 
     Private Function Answer(Command As String) As String

@@ -10,22 +10,15 @@ Public Class LK3000Sensor
     Public Outputs As Integer = 2
     Private ReadOnly Zeros As Double() = {0, 0}
     Private ReadOnly Line As SerialLine
-    Private Input As String = ""
 
     Public Sub New(Line As SerialLine)
         Me.Line = Line
-        AddHandler Line.Received, AddressOf Receive
+        AddHandler Line.ReceivedText, AddressOf Receive
     End Sub
 
-    Private Sub Receive(Bytes As Byte())
-        Input &= System.Text.Encoding.ASCII.GetString(Bytes)
-        Dim eol = Input.IndexOf(vbLf)
-        Do While eol >= 0
-            Dim command = Input.Substring(0, eol).Trim()
-            Input = Input.Substring(eol + 1)
-            If command <> "" Then Line.Send(Answer(command) & vbCrLf)
-            eol = Input.IndexOf(vbLf)
-        Loop
+    Private Sub Receive(Text As String)
+        Dim command = Text.Trim()
+        If command <> "" Then Line.Send(Answer(command) & vbCrLf)
     End Sub
 
     Private Function Answer(Command As String) As String

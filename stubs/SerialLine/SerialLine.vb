@@ -27,6 +27,15 @@ Public Class SerialLine
     ''' The bytes the program sent, as they reach the device end.
     ''' </summary>
     Public Event Received(Bytes As Byte())
+    ''' <summary>
+    ''' Each text the program sent, up to TextEnd and without it.
+    ''' </summary>
+    Public Event ReceivedText(Text As String)
+    ''' <summary>
+    ''' What ends a text that ReceivedText hands on.
+    ''' </summary>
+    Public TextEnd As String = vbLf
+    Private Input As String = ""
 
     Private ReadOnly Master, Slave As Integer
     Private ReadOnly Link As String
@@ -78,9 +87,21 @@ Public Class SerialLine
             Dim n = CInt(read(Master, buffer, New IntPtr(buffer.Length)))
             If n > 0 Then
                 RaiseEvent Received(buffer.Take(n).ToArray())
+                If ReceivedTextEvent IsNot Nothing Then Split(Text.Encoding.ASCII.GetString(buffer, 0, n))
             Else
                 Thread.Sleep(1)
             End If
+        Loop
+    End Sub
+
+    Private Sub Split(Text As String)
+        Input &= Text
+        Dim at = Input.IndexOf(TextEnd)
+        Do While at >= 0
+            Dim piece = Input.Substring(0, at)
+            Input = Input.Substring(at + TextEnd.Length)
+            RaiseEvent ReceivedText(piece)
+            at = Input.IndexOf(TextEnd)
         Loop
     End Sub
 
