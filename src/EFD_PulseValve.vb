@@ -653,9 +653,9 @@ E1:
             St.Start()
 
             Ack_Str = ""
-            ' Builds the whole part, then ".", then the fraction times 100. For example, 1.25 is
-            ' sent as "1.25ON".
-            Var_WRITE = String.Format(CStr(Int(Value)), "00") & "." & String.Format(CStr((Value - Int(Value)) * 100), "00") & "ON" & vbCrLf
+            ' Builds the whole part in two digits, then ".", then the hundredths in two digits. For
+            ' example, 1.05 is sent as "01.05ON".
+            Var_WRITE = Strings.Format((Int(Value)), "00") & "." & Strings.Format(((Value - Int(Value)) * 100), "00") & "ON" & vbCrLf
 
 
             For i As Integer = 0 To RepeatCount
@@ -722,8 +722,8 @@ E1:
 
             Ack_Str = ""
             ' Same encoding as SetON_Time with an OFF suffix. For example, 0.5 is sent as
-            ' "0.50OFF".
-            Var_WRITE = String.Format(CStr(Int(Value)), "00") & "." & String.Format(CStr((Value - Int(Value)) * 100), "00") & "OFF" & vbCrLf
+            ' "00.50OFF".
+            Var_WRITE = Strings.Format((Int(Value)), "00") & "." & Strings.Format(((Value - Int(Value)) * 100), "00") & "OFF" & vbCrLf
 
             For i As Integer = 0 To RepeatCount
 
@@ -1022,9 +1022,9 @@ E1:
             St.Start()
 
             Ack_Str = ""
-            ' Builds the whole part, then ".", then one decimal. For example, 25.5 is sent as
-            ' "25.5C". The echo must contain "25.5", or the call ends at once with ALM set.
-            Var_WRITE = String.Format(CStr(Int(Value)), "00") & "." & String.Format(CStr((Value - Int(Value)) * 10), "0") & "C" & vbCrLf
+            ' Builds the whole part in two digits, then ".", then the tenths. For example, 40.3 is sent
+            ' as "40.3C". The echo must contain "40.3", or the call ends at once with ALM set.
+            Var_WRITE = Strings.Format((Int(Value)), "00") & "." & Strings.Format(((Value - Int(Value)) * 10), "0") & "C" & vbCrLf
             For i As Integer = 0 To RepeatCount
 
                 Me.DiscardInBuffer()
@@ -1038,7 +1038,7 @@ E1:
                     If CRC_Return(Return_Str) Then
 
 
-                        If Return_Str.Contains(String.Format(CStr(Int(Value)), "00") & "." & String.Format(CStr((Value - Int(Value)) * 10), "0")) Then
+                        If Return_Str.Contains(Strings.Format((Int(Value)), "00") & "." & Strings.Format(((Value - Int(Value)) * 10), "0")) Then
                             TemperatureSV = Value
                             Status = True
                         Else

@@ -33,12 +33,12 @@ Public Class EFD_PulseValveTests
     <Fact>
     Public Sub SettingsShowInTheNextStatus()
         Assert.True(Valve.SetMode(EFD_PulseValve.ModeType.Continuous))
-        Assert.True(Valve.SetON_Time(1.25))
-        Assert.True(Valve.SetHeaterTem(40.5))
-        Valve.Mode = 0 : Valve.ON_Time = 0 : Valve.TemperatureSV = 0
+        Assert.True(Valve.SetOFF_Time(1.05))
+        Assert.True(Valve.SetHeaterTem(40.3))
+        Valve.Mode = 0 : Valve.OFF_Time = 0 : Valve.TemperatureSV = 0
         Assert.True(Valve.Init())
         Assert.Equal(EFD_PulseValve.ModeType.Continuous, Valve.Mode)
-        Assert.Equal({1.25, 40.5}, {Valve.ON_Time, Valve.TemperatureSV})
+        Assert.Equal({1.05, 40.3}, {Valve.OFF_Time, Valve.TemperatureSV})
     End Sub
 
     <Fact>
