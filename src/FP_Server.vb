@@ -223,21 +223,21 @@ Public Class FP_Server : Inherits SerialPort
                             Case "X"
                                 Dim Addr As Integer = CInt(Ack_Str.Substring(8, 4))
                                 For i As Integer = 0 To CInt(Ack_Str.Substring(12, 4)) - Addr
-                                    PlcMemory.WX(Addr + i).U = CInt("&H" & Ack_Str.Substring(16 + i * 4, 4))
+                                    PlcMemory.WX(Addr + i).U = HexStr4(Ack_Str.Substring(16 + i * 4, 4))
                                 Next
                                 StrIn = Head & (Station \ 10) & (Station Mod 10) & "WCC"
                                 Write_Data(StrIn)
                             Case "Y"
                                 Dim Addr As Integer = CInt(Ack_Str.Substring(8, 4))
                                 For i As Integer = 0 To CInt(Ack_Str.Substring(12, 4)) - Addr
-                                    PlcMemory.WY(Addr + i).U = CInt("&H" & Ack_Str.Substring(16 + i * 4, 4))
+                                    PlcMemory.WY(Addr + i).U = HexStr4(Ack_Str.Substring(16 + i * 4, 4))
                                 Next
                                 StrIn = Head & (Station \ 10) & (Station Mod 10) & "WCC"
                                 Write_Data(StrIn)
                             Case "R"
                                 Dim Addr As Integer = CInt(Ack_Str.Substring(8, 4))
                                 For i As Integer = 0 To CInt(Ack_Str.Substring(12, 4)) - Addr
-                                    PlcMemory.WR(Addr + i).U = CInt("&H" & Ack_Str.Substring(16 + i * 4, 4))
+                                    PlcMemory.WR(Addr + i).U = HexStr4(Ack_Str.Substring(16 + i * 4, 4))
                                 Next
                                 StrIn = Head & (Station \ 10) & (Station Mod 10) & "WCC"
                                 Write_Data(StrIn)
@@ -249,21 +249,21 @@ Public Class FP_Server : Inherits SerialPort
                             Case "X"
                                 Dim Addr As Integer = CInt(Ack_Str.Substring(7, 4))
                                 For i As Integer = 0 To CInt(Ack_Str.Substring(11, 4)) - Addr
-                                    PlcMemory.WX(Addr + i).U = CInt("&H" & Ack_Str.Substring(15, 4))
+                                    PlcMemory.WX(Addr + i).U = HexStr4(Ack_Str.Substring(15, 4))
                                 Next
                                 StrIn = Head & (Station \ 10) & (Station Mod 10) & "WRR"
                                 Write_Data(StrIn)
                             Case "Y"
                                 Dim Addr As Integer = CInt(Ack_Str.Substring(7, 4))
                                 For i As Integer = 0 To CInt(Ack_Str.Substring(11, 4)) - Addr
-                                    PlcMemory.WY(Addr + i).U = CInt("&H" & Ack_Str.Substring(15, 4))
+                                    PlcMemory.WY(Addr + i).U = HexStr4(Ack_Str.Substring(15, 4))
                                 Next
                                 StrIn = Head & (Station \ 10) & (Station Mod 10) & "WRR"
                                 Write_Data(StrIn)
                             Case "R"
                                 Dim Addr As Integer = CInt(Ack_Str.Substring(7, 4))
                                 For i As Integer = 0 To CInt(Ack_Str.Substring(11, 4)) - Addr
-                                    PlcMemory.WR(Addr + i).U = CInt("&H" & Ack_Str.Substring(15, 4))
+                                    PlcMemory.WR(Addr + i).U = HexStr4(Ack_Str.Substring(15, 4))
                                 Next
                                 StrIn = Head & (Station \ 10) & (Station Mod 10) & "WRR"
                                 Write_Data(StrIn)
@@ -315,7 +315,7 @@ Public Class FP_Server : Inherits SerialPort
                     Case Ack_Str.Contains("WSR")
                         Dim Addr As Integer = CInt(Ack_Str.Substring(6, 4))
                         For i As Integer = 0 To CInt(Ack_Str.Substring(10, 4)) - Addr
-                            PlcMemory.T(Addr + i).SV = CInt("&H" & Ack_Str.Substring(15 + i * 4, 4))
+                            PlcMemory.T(Addr + i).SV = HexStr4(Ack_Str.Substring(14 + i * 4, 4))
                         Next
                         StrIn = Head & (Station \ 10) & (Station Mod 10) & "SVC"
                         Write_Data(StrIn)
@@ -329,7 +329,7 @@ Public Class FP_Server : Inherits SerialPort
                     Case Ack_Str.Contains("SSR")
                         Dim Addr As Integer = CInt(Ack_Str.Substring(6, 4))
                         For i As Integer = 0 To CInt(Ack_Str.Substring(10, 4)) - Addr
-                            PlcMemory.T(Addr + i).EV = CInt("&H" & Ack_Str.Substring(15 + i * 4, 4))
+                            PlcMemory.T(Addr + i).EV = HexStr4(Ack_Str.Substring(14 + i * 4, 4))
                         Next
                         StrIn = Head & (Station \ 10) & (Station Mod 10) & "EVC"
                         Write_Data(StrIn)
@@ -371,7 +371,7 @@ Public Class FP_Server : Inherits SerialPort
                                         i += 6
                                     Case "["
                                         Dim A As New MG_Type
-                                        A.Type = Ack_Str.Substring(i, 2)
+                                        A.Type = Ack_Str.Substring(i + 1, 1)
                                         A.Addr = Ack_Str.Substring(i + 2, 4)
                                         MG_D.Add(A)
                                         i += 6

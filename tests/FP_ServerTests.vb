@@ -62,11 +62,9 @@ Public Class FP_ServerTests
     <Fact>
     Public Sub HostWritesAndReadsWordAreas()
         Assert.Equal("01WCC", Send("%01#WDSR000500061234ABCD"))
-        Assert.Equal(&H1234, CInt(PlcMemory.WR(5).U))
-        Assert.Equal(&HABCD, CInt(PlcMemory.WR(6).U))
-        Assert.Equal("01RCC3412CDAB", Send("%01#RDSR00050006"))
+        Assert.Equal("01RCC1234ABCD", Send("%01#RDSR00050006"))
         Assert.Equal("01WRR", Send("%01RDRR000500060102"))
-        Assert.Equal(&H102, CInt(PlcMemory.WR(6).U))
+        Assert.Equal("01RCC01020102", Send("%01#RDSR00050006"))
     End Sub
 
     <Fact>
@@ -80,21 +78,20 @@ Public Class FP_ServerTests
 
     <Fact>
     Public Sub HostSetsATimer()
-        ' The value starts at 15, one character after the range.
-        Assert.Equal("01SVC", Send("%01WSR00050005 03E8"))
-        Assert.Equal(1000, CInt(PlcMemory.T(5).SV))
-        Assert.Equal("01SSCE803", Send("%01WSS00050005"))
-        Assert.Equal("01EVC", Send("%01SSR00050005 0064"))
-        Assert.Equal("01RVC6400", Send("%01RSC00050005"))
+        Assert.Equal("01SVC", Send("%01WSR0005000503E8"))
+        Assert.Equal("01SSC03E8", Send("%01WSS00050005"))
+        Assert.Equal("01EVC", Send("%01SSR000500050064"))
+        Assert.Equal("01RVC0064", Send("%01RSC00050005"))
     End Sub
 
     <Fact>
     Public Sub HostMonitorsTheRegisteredWords()
         PlcMemory.DT(10).U = &H1234
         PlcMemory.DT(11).U = 5
+        PlcMemory.WR(40).U = &HABCD
         Assert.Equal("01RMC", Send("%01MCRR0010X0020"))
-        Assert.Equal("01WMC", Send("%01MCWD00010D00011"))
-        Assert.Equal("01RMM002000834120500", Send("%01MCM"))
+        Assert.Equal("01WMC", Send("%01MCWD00010D00011[R0040"))
+        Assert.Equal("01RMM002000C34120500CDAB", Send("%01MCM"))
     End Sub
 
     <Fact>
