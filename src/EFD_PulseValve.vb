@@ -216,9 +216,6 @@ Public Class EFD_PulseValve
             St.Reset()
             St.Start()
 
-            ' Cleared once per command, not once per attempt. On a resend, text from an earlier
-            ' reply is still in Ack_Str ahead of the new reply.
-            Ack_Str = ""
             Var_WRITE = "SETUP" & vbCrLf
 
             ' Runs RepeatCount + 1 attempts. With the default of 1, the command is sent twice
@@ -229,6 +226,7 @@ Public Class EFD_PulseValve
                 ' Drops unread bytes in the driver buffers so that a late reply to an earlier
                 ' command is not taken as this command's answer.
                 Me.DiscardInBuffer()
+                Ack_Str = ""
                 Me.DiscardOutBuffer()
                 ' WriteLine adds the port's NewLine after the CR LF already in Var_WRITE. With the
                 ' default NewLine, the frame ends in CR LF LF.
@@ -352,13 +350,13 @@ E1:
             St.Reset()
             St.Start()
 
-            Ack_Str = ""
             Var_WRITE = "HEATERSTATUS" & vbCrLf
 
             For i As Integer = 0 To RepeatCount
 
 
                 Me.DiscardInBuffer()
+                Ack_Str = ""
                 Me.DiscardOutBuffer()
                 Me.WriteLine(Var_WRITE)
 
@@ -435,12 +433,12 @@ E1:
             St.Reset()
             St.Start()
 
-            Ack_Str = ""
             Var_WRITE = "ERR?" & vbCrLf
 
             For i As Integer = 0 To RepeatCount
 
                 Me.DiscardInBuffer()
+                Ack_Str = ""
                 Me.DiscardOutBuffer()
                 Me.WriteLine(Var_WRITE)
 
@@ -501,7 +499,6 @@ E1:
             St.Reset()
             St.Start()
 
-            Ack_Str = ""
             ' Sends the enum's numeric value followed by a space and MODE. For example, Continuous
             ' becomes "3 MODE".
             Var_WRITE = CStr(CUInt(Value)) & " MODE" & vbCrLf
@@ -510,6 +507,7 @@ E1:
 
 
                 Me.DiscardInBuffer()
+                Ack_Str = ""
                 Me.DiscardOutBuffer()
                 Me.WriteLine(Var_WRITE)
 
@@ -581,13 +579,13 @@ E1:
             St.Reset()
             St.Start()
 
-            Ack_Str = ""
             Var_WRITE = String.Format(CStr(CUInt(Value)), "00.00") & vbCrLf
 
             For i As Integer = 0 To RepeatCount
 
 
                 Me.DiscardInBuffer()
+                Ack_Str = ""
                 Me.DiscardOutBuffer()
                 Me.WriteLine(Var_WRITE)
 
@@ -652,7 +650,6 @@ E1:
             St.Reset()
             St.Start()
 
-            Ack_Str = ""
             ' Builds the whole part in two digits, then ".", then the hundredths in two digits. For
             ' example, 1.05 is sent as "01.05ON".
             Var_WRITE = Strings.Format((Int(Value)), "00") & "." & Strings.Format(((Value - Int(Value)) * 100), "00") & "ON" & vbCrLf
@@ -662,6 +659,7 @@ E1:
 
 
                 Me.DiscardInBuffer()
+                Ack_Str = ""
                 Me.DiscardOutBuffer()
                 Me.WriteLine(Var_WRITE)
 
@@ -720,7 +718,6 @@ E1:
             St.Reset()
             St.Start()
 
-            Ack_Str = ""
             ' Same encoding as SetON_Time with an OFF suffix. For example, 0.5 is sent as
             ' "00.50OFF".
             Var_WRITE = Strings.Format((Int(Value)), "00") & "." & Strings.Format(((Value - Int(Value)) * 100), "00") & "OFF" & vbCrLf
@@ -728,6 +725,7 @@ E1:
             For i As Integer = 0 To RepeatCount
 
                 Me.DiscardInBuffer()
+                Ack_Str = ""
                 Me.DiscardOutBuffer()
                 Me.WriteLine(Var_WRITE)
 
@@ -784,7 +782,6 @@ E1:
             St.Reset()
             St.Start()
 
-            Ack_Str = ""
             ' Visual Basic converts True to -1, so Abs gives 1. True sends "1POWER" and False
             ' sends "0POWER".
             Var_WRITE = Math.Abs(CInt(Value)) & "POWER" & vbCrLf
@@ -792,6 +789,7 @@ E1:
             For i As Integer = 0 To RepeatCount
 
                 Me.DiscardInBuffer()
+                Ack_Str = ""
                 Me.DiscardOutBuffer()
                 Me.WriteLine(Var_WRITE)
 
@@ -867,13 +865,13 @@ E1:
             St.Reset()
             St.Start()
 
-            Ack_Str = ""
             ' Same encoding as ValveON_OFF. True sends "1PWR".
             Var_WRITE = Math.Abs(CInt(Value)) & "PWR" & vbCrLf
 
             For i As Integer = 0 To RepeatCount
 
                 Me.DiscardInBuffer()
+                Ack_Str = ""
                 Me.DiscardOutBuffer()
                 Me.WriteLine(Var_WRITE)
 
@@ -951,13 +949,13 @@ E1:
             St.Reset()
             St.Start()
 
-            Ack_Str = ""
             ' Sends the enum's value. For example, 使能 becomes "1HEATER".
             Var_WRITE = CStr(CUInt(Value)) & "HEATER" & vbCrLf
 
             For i As Integer = 0 To RepeatCount
 
                 Me.DiscardInBuffer()
+                Ack_Str = ""
                 Me.DiscardOutBuffer()
                 Me.WriteLine(Var_WRITE)
 
@@ -1021,13 +1019,13 @@ E1:
             St.Reset()
             St.Start()
 
-            Ack_Str = ""
             ' Builds the whole part in two digits, then ".", then the tenths. For example, 40.3 is sent
             ' as "40.3C". The echo must contain "40.3", or the call ends at once with ALM set.
             Var_WRITE = Strings.Format((Int(Value)), "00") & "." & Strings.Format(((Value - Int(Value)) * 10), "0") & "C" & vbCrLf
             For i As Integer = 0 To RepeatCount
 
                 Me.DiscardInBuffer()
+                Ack_Str = ""
                 Me.DiscardOutBuffer()
                 Me.WriteLine(Var_WRITE)
 
@@ -1091,13 +1089,13 @@ E1:
             St.Reset()
             St.Start()
 
-            Ack_Str = ""
             ' For example, 300 is sent as "300PQ". The echo check is a substring test, so any
             ' reply containing those digits passes.
             Var_WRITE = String.Format(CStr(CUInt(Value)), "0000") & "PQ" & vbCrLf
             For i As Integer = 0 To RepeatCount
 
                 Me.DiscardInBuffer()
+                Ack_Str = ""
                 Me.DiscardOutBuffer()
                 Me.WriteLine(Var_WRITE)
 
@@ -1161,12 +1159,12 @@ E1:
             St.Reset()
             St.Start()
 
-            Ack_Str = ""
             ' For example, 12 is sent as "12CV". The echo check is a substring test on the digits.
             Var_WRITE = String.Format(CStr(CUInt(Value)), "0000") & "CV" & vbCrLf
             For i As Integer = 0 To RepeatCount
 
                 Me.DiscardInBuffer()
+                Ack_Str = ""
                 Me.DiscardOutBuffer()
                 Me.WriteLine(Var_WRITE)
 
@@ -1230,12 +1228,12 @@ E1:
             St.Reset()
             St.Start()
 
-            Ack_Str = ""
             ' Sent with the US suffix. For example, 250 is sent as "250US".
             Var_WRITE = String.Format(CStr(CUInt(Value)), "00.00") & "US" & vbCrLf
             For i As Integer = 0 To RepeatCount
 
                 Me.DiscardInBuffer()
+                Ack_Str = ""
                 Me.DiscardOutBuffer()
                 Me.WriteLine(Var_WRITE)
 
@@ -1300,13 +1298,13 @@ E1:
             St.Reset()
             St.Start()
 
-            Ack_Str = ""
             ' Sent with the UP suffix, for example "250UP". The stored CloseRamp is the value
             ' divided by 1000.
             Var_WRITE = String.Format(CStr(CUInt(Value)), "00.00") & "UP" & vbCrLf
             For i As Integer = 0 To RepeatCount
 
                 Me.DiscardInBuffer()
+                Ack_Str = ""
                 Me.DiscardOutBuffer()
                 Me.WriteLine(Var_WRITE)
 

@@ -42,7 +42,8 @@ Public Class LK3000
 
     Private Sub MyDataReceived()
         Try
-            If Me.BytesToRead > 0 Then
+            ' A line that comes while no command polls is dropped; a command reads its own reply.
+            If Me.Busy = 0 AndAlso Me.BytesToRead > 0 Then
                 Me.ReadLine()
             End If
         Catch ex As System.TimeoutException

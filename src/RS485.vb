@@ -132,7 +132,7 @@ Public Class RS485
     ''' <summary>
     ''' 标识控制器控制状态
     ''' </summary>
-    Public Shared Property Busy As Integer
+    Public Shared Busy As Integer
     Public Shared Property ALM As Boolean
     Public InputType As 传感器  '设置一种传感器
     Public Interval As Integer = 100 '定时间隔

@@ -50,6 +50,18 @@ Public Class EFD_PulseValveTests
     End Sub
 
     <Fact>
+    Public Sub AnErrorAnswerIsAskedAgain()
+        Dim asked As New EFD_PulseValve(4), answers As New Queue(Of String)({"ERR", "3 MODE CONTINUOS"})
+        Using line As New SerialLine(asked, True)
+            AddHandler line.ReceivedText, Sub(text) If text.Trim() <> "" AndAlso answers.Count > 0 Then line.Send(vbCrLf & answers.Dequeue() & vbCrLf & "IO>")
+            Assert.True(asked.SerialPort_Open())
+            Assert.True(asked.SetMode(EFD_PulseValve.ModeType.Continuous))
+            Assert.False(asked.ALM)
+            asked.SerialPort_Close()
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub NoAnswerGivesFalseAndAlarm()
         Dim mute As New EFD_PulseValve(4)
         Using New SerialLine(mute, True)

@@ -1,10 +1,11 @@
 ''' <summary>
-''' LK3000 on the stand-in sensor. The driver polls for its replies, so its line has no pump.
+''' LK3000 on the stand-in sensor. The driver polls for its replies; its line's pump raises DataReceived
+''' as on Windows, whose handler must leave a command's reply to the command.
 ''' </summary>
 Public Class LK3000Tests
     Implements IDisposable
     Private ReadOnly Sensor As New LK3000(4)
-    Private ReadOnly Line As New SerialLine(Sensor)
+    Private ReadOnly Line As New SerialLine(Sensor, True)
     Private ReadOnly Device As New LK3000Sensor(Line) With {.Measured = {1.25, -0.5}}
     Private Out1, Out2 As Double
 
@@ -27,8 +28,10 @@ Public Class LK3000Tests
 
     <Fact>
     Public Sub ReadsOutput1()
-        Assert.Equal(LK3000.ErrType.成功, Sensor.Read_Value(Out1))
-        Assert.Equal(1.25, Out1)
+        For i = 1 To 20
+            Assert.Equal(LK3000.ErrType.成功, Sensor.Read_Value(Out1))
+            Assert.Equal(1.25, Out1)
+        Next
     End Sub
 
     <Fact>
