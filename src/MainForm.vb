@@ -217,7 +217,8 @@ Partial Public Class MainForm
                 If Counter.Text <> St.Elapsed.ToString Then
                     Counter.Text = St.Elapsed.ToString
                 End If
-                If Runing() Then
+            End If
+            If Runing() Then
                     ' While running, the light alternates green and black following Pulse_500ms;
                     ' red marks not running.
                     If Pulse_500ms Then
@@ -239,21 +240,20 @@ Partial Public Class MainForm
 
                     End If
                 End If
-            End If
         Catch ex As Exception
             ' The exception is logged and then shown. The timer stays stopped until the box is
             ' dismissed, so errors do not pile up boxes.
             Logger.LogError(ex, "更新主画面时")
             MsgBox(ex.ToString)
         Finally
-            ' When SaveBase(ProgramNum) is set, the flag is cleared and the form closes instead of
-            ' restarting the timer, so the close request is handled once.
+            ' When SaveBase(ProgramNum) is set, the flag is cleared and the form closes, so the
+            ' close request is handled once. A close refused while a program runs leaves CloseP
+            ' False and the form open, and the timer goes on.
             If SaveBase(ProgramNum) Then
                 SaveBase(ProgramNum) = False
                 CloseProgram()
-            Else
-                Timer1.Start()
             End If
+            If Not CloseP Then Timer1.Start()
 
         End Try
 

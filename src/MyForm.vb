@@ -36,8 +36,8 @@ Public Class MyForm
     Public Shared Function SetLanguage(ByVal UserControl As UserControl) As Boolean
         Try
             Dim ComponentResourceManager As New System.ComponentModel.ComponentResourceManager(UserControl.GetType)
-            ' Resources are applied under the instance name rather than "$this".
-            ComponentResourceManager.ApplyResources(UserControl, UserControl.Name)
+            ' The user control's own properties are stored under "$this" in its resources.
+            ComponentResourceManager.ApplyResources(UserControl, "$this")
             SetLanguageControl(UserControl, ComponentResourceManager)
             Return True
         Catch ex As Exception
@@ -86,9 +86,10 @@ Public Class MyForm
                             Dim iSel As Integer = cb.SelectedIndex
                             If iMax > 0 Then
                                 ' Items are rebuilt only when the first item has a translation.
-                                ' The item count stays as it was, so a missing later key adds a
-                                ' Nothing item.
+                                ' The item count stays as it was, and an item whose later key is
+                                ' missing keeps its text.
                                 If Not IsNothing(ComponentResourceManager.GetString(CType(cb, Control).Name & "0")) Then
+                                    Dim Old = cb.Items.Cast(Of Object).ToArray()
                                     cb.Items.Clear()
                                     Dim ms As String
                                     For itemIndex As Integer = 0 To iMax - 1
@@ -100,7 +101,7 @@ Public Class MyForm
                                             ' read cbMode0, cbMode01 and cbMode02.
                                             ms = ComponentResourceManager.GetString(CType(cb, Control).Name & "0" & itemIndex)
                                         End If
-                                        cb.Items.Add(ms)
+                                        cb.Items.Add(If(ms, Old(itemIndex)))
                                     Next
                                     ' Clear resets the selection, so it is restored by index. An
                                     ' index of -1 keeps it empty.

@@ -21,7 +21,7 @@ Public Class LanguageForm
         For Each c As Component In {Label1, GroupBox1, Label2, tsRun, tsStop}
             resources.ApplyResources(c, CType(c.GetType().GetProperty("Name").GetValue(c), String))
         Next
-        cbMode.Items.AddRange({resources.GetString("cbMode0"), resources.GetString("cbMode01"), resources.GetString("cbMode02")})
+        cbMode.Items.AddRange({resources.GetString("cbMode0"), resources.GetString("cbMode01"), resources.GetString("cbMode02"), "P1"})
         ToolStrip1.Items.AddRange({tsRun, tsStop})
         GroupBox1.Controls.Add(Label2)
         Controls.AddRange({Label1, GroupBox1, cbMode, ToolStrip1, Panel1})

@@ -11,8 +11,23 @@ Public Class MainFormTests
             Threading.Thread.Sleep(200)
             Assert.True(Program.IsOpen())
             Assert.True(PlcMemory.Runing())
+            PlcMemory.SaveBase(PlcMemory.ProgramNum) = True
+            Program.Answer("OK")
+            Dim shown = form.Invoke(Function() form.Counter.Text)
+            Program.WaitFor(Function() form.Invoke(Function() form.Counter.Text) <> shown)
         Finally
             PlcMemory.Auto(0) = False
+            Program.StopProgram(form)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub RunLightTurnsRedWhenTheScanStops()
+        Dim form = Program.Start()
+        Try
+            PlcMemory.DoWork.Stop()
+            Program.WaitFor(Function() form.Invoke(Function() form.RunStates.BackColor = Drawing.Color.Red))
+        Finally
             Program.StopProgram(form)
         End Try
     End Sub
