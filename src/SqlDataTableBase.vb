@@ -8,9 +8,9 @@ Public MustInherit Class SqlDataTableBase
     Public Function Fill() As Boolean
         ' Fill and DelAll on one instance run one at a time under Lock.
         SyncLock (Lock)
-            Dim res = String.Empty
+            Dim res = "select "
             Dim con = New SqlConnection(PlcConfig.ConnectionString)
-            ' The last column gets no trailing comma: id, name, img gives "id,name,img".
+            ' The last column gets no trailing comma: id, name, img gives "select id,name,img".
             For i = 0 To Columns.Count - 1
                 If i = Columns.Count - 1 Then
                     res += Columns(i).ColumnName
@@ -40,7 +40,7 @@ Public MustInherit Class SqlDataTableBase
     Public Function DelAll() As Boolean
         SyncLock (Lock)
             Dim con = New SqlConnection(PlcConfig.ConnectionString)
-            Dim tmp = "delete from " + TableName + " where id=id" + TableName
+            Dim tmp = "delete from " + TableName
             Dim com = New SqlCommand(tmp, con)
             Try
                 con.Open()

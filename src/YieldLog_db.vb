@@ -24,10 +24,12 @@ Public Class YieldLog_db
     Public Function FillBy([Date] As DateTime) As Boolean
         SyncLock Lock
             Dim con As New SqlConnection(PlcConfig.ConnectionString)
-            Dim cmdText As String = "SELECT * FROM " & TableName & " WHERE Time = @Date"
+            Dim cmdText As String = "SELECT * FROM " & TableName & " WHERE 時間 >= @Date AND 時間 < @Next"
             Dim DataAdapter As New SqlDataAdapter(cmdText, con)
-            ' Only the date part is sent, so a time of 13:45 becomes 00:00 of that day.
+            ' The whole day of Date: a time of 13:45 gives the rows from 00:00 of that day to 00:00
+            ' of the next.
             DataAdapter.SelectCommand.Parameters.AddWithValue("@Date", [Date].Date)
+            DataAdapter.SelectCommand.Parameters.AddWithValue("@Next", [Date].Date.AddDays(1))
             Try
                 con.Open()
                 ' Rows are cleared before the fill so a reload replaces them instead of appending.
@@ -85,12 +87,11 @@ Public Class YieldLog_db
             Dim cmdText As String = "UPDATE " & TableName & " SET 資料 = @Data WHERE 時間 = @Date"
             Dim cmd As New SqlCommand(cmdText, con)
             cmd.Parameters.AddWithValue("@Data", If(Data, String.Empty))
-            ' Only rows stored at exactly midnight match. Add keeps the full time it is given.
-            cmd.Parameters.AddWithValue("@Date", [Date].Date)
+            ' The row that Add stored with this full time matches; with none, False comes back.
+            cmd.Parameters.AddWithValue("@Date", [Date])
             Try
                 con.Open()
-                cmd.ExecuteNonQuery()
-                Return True
+                Return cmd.ExecuteNonQuery() > 0
             Catch ex As Exception
                 Return False
             Finally

@@ -72,15 +72,42 @@ Public Class YieldLogTests
     Inherits SqlServerTest
 
     <Fact>
-    Public Sub UpdateChangesOnlyTheRowAtThatDaysMidnight()
+    Public Sub UpdateChangesOnlyTheRowAtThatTime()
         Dim log As New YieldLog_db
         Dim day As New Date(2024, 5, 6)
         Assert.True(log.Add(day, "100"))
         Assert.True(log.Add(day.AddHours(13.75), "200"))
         Assert.True(log.Add(day.AddDays(1), "300"))
         Assert.True(log.Update(day.AddHours(13.75), "150"))
+        Assert.False(log.Update(day.AddHours(8), "400"))
         Dim rows = Query("SELECT 時間, 資料 FROM YieldLog ORDER BY 編號")
         Assert.Equal({day, day.AddHours(13.75), day.AddDays(1)}, rows.Select(Function(r) CDate(r(0))))
-        Assert.Equal({"150", "200", "300"}, rows.Select(Function(r) CStr(r(1))))
+        Assert.Equal({"100", "150", "300"}, rows.Select(Function(r) CStr(r(1))))
+    End Sub
+
+    <Fact>
+    Public Sub FillByLoadsTheWholeDay()
+        Dim log As New YieldLog_db
+        Dim day As New Date(2024, 5, 6)
+        log.Add(day.AddMinutes(-1), "90")
+        log.Add(day, "100")
+        log.Add(day.AddHours(13.75), "200")
+        log.Add(day.AddDays(1), "300")
+        Assert.True(log.FillBy(day.AddHours(8)))
+        Assert.Equal({"100", "200"}, log.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("資料"))))
+    End Sub
+End Class
+
+Public Class ProductTableTests
+    Inherits SqlServerTest
+
+    <Fact>
+    Public Sub FillLoadsTheTableAndDelAllEmptiesIt()
+        Query("INSERT INTO tb_product (id, name, img) VALUES (1, 'A', 'a.png'); INSERT INTO tb_product (id, name, img) VALUES (2, 'B', 'b.png')")
+        Dim table As New Product_db
+        Assert.True(table.Fill())
+        Assert.Equal({"A a.png", "B b.png"}, table.Rows.Cast(Of DataRow).Select(Function(r) $"{r("name")} {r("img")}"))
+        Assert.True(table.DelAll())
+        Assert.Empty(Query("SELECT id FROM tb_product"))
     End Sub
 End Class
