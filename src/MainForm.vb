@@ -219,27 +219,27 @@ Partial Public Class MainForm
                 End If
             End If
             If Runing() Then
-                    ' While running, the light alternates green and black following Pulse_500ms;
-                    ' red marks not running.
-                    If Pulse_500ms Then
-                        If RunStates.BackColor <> Color.Green Then
+                ' While running, the light alternates green and black following Pulse_500ms;
+                ' red marks not running.
+                If Pulse_500ms Then
+                    If RunStates.BackColor <> Color.Green Then
 
-                            RunStates.BackColor = Color.Green
-                        End If
-
-                    Else
-                        If RunStates.BackColor <> Color.Black Then
-
-                            RunStates.BackColor = Color.Black
-
-                        End If
+                        RunStates.BackColor = Color.Green
                     End If
+
                 Else
-                    If RunStates.BackColor <> Color.Red Then
-                        RunStates.BackColor = Color.Red
+                    If RunStates.BackColor <> Color.Black Then
+
+                        RunStates.BackColor = Color.Black
 
                     End If
                 End If
+            Else
+                If RunStates.BackColor <> Color.Red Then
+                    RunStates.BackColor = Color.Red
+
+                End If
+            End If
         Catch ex As Exception
             ' The exception is logged and then shown. The timer stays stopped until the box is
             ' dismissed, so errors do not pile up boxes.
