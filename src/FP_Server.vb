@@ -464,9 +464,9 @@ Public Class FP_Server : Inherits SerialPort
         End Try
     End Function
     Private Function HexStr4(Data As UShort) As String
-        Dim L As String = HexStr2(CByte(Data \ 256))
-        Dim H As String = HexStr2(CByte(Data Mod 256))
-        Return H & L
+        Dim High As String = HexStr2(CByte(Data \ 256))
+        Dim Low As String = HexStr2(CByte(Data Mod 256))
+        Return Low & High
     End Function
     Private Function HexStr4(DataStr As String) As UShort
         Dim BB As New Bit16_Base
