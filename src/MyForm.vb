@@ -88,18 +88,18 @@ Public Class MyForm
                                 ' Items are rebuilt only when the first item has a translation.
                                 ' The item count stays as it was, and an item whose later key is
                                 ' missing keeps its text.
-                                If Not IsNothing(ComponentResourceManager.GetString(CType(cb, Control).Name & "0")) Then
+                                If Not IsNothing(ComponentResourceManager.GetString(cb.Name & "0")) Then
                                     Dim Old = cb.Items.Cast(Of Object).ToArray()
                                     cb.Items.Clear()
                                     Dim ms As String
                                     For itemIndex As Integer = 0 To iMax - 1
                                         If itemIndex = 0 Then
-                                            ms = ComponentResourceManager.GetString(CType(cb, Control).Name & "0")
+                                            ms = ComponentResourceManager.GetString(cb.Name & "0")
                                         Else
                                             ' Item keys are the control name plus "0" plus the
                                             ' index. For a combo named cbMode, items 0, 1 and 2
                                             ' read cbMode0, cbMode01 and cbMode02.
-                                            ms = ComponentResourceManager.GetString(CType(cb, Control).Name & "0" & itemIndex)
+                                            ms = ComponentResourceManager.GetString(cb.Name & "0" & itemIndex)
                                         End If
                                         cb.Items.Add(If(ms, Old(itemIndex)))
                                     Next
