@@ -18,21 +18,21 @@ Public MustInherit Class SqlDataTableBase
                     res += Columns(i).ColumnName + ","
                 End If
             Next
-            res += " from " + TableName + String.Empty
-            Dim dt = New SqlDataAdapter(res, con)
+            res += " from " + TableName
+            Dim adapter = New SqlDataAdapter(res, con)
             Try
                 con.Open()
                 ' Rows are cleared only after the connection opens, so a failed Open keeps the old
                 ' rows; a failed read leaves the table empty.
                 Me.Rows.Clear()
-                dt.Fill(Me)
+                adapter.Fill(Me)
                 Return True
             Catch ex As Exception
                 Return False
             Finally
                 con.Close()
                 con.Dispose()
-                dt.Dispose()
+                adapter.Dispose()
             End Try
         End SyncLock
     End Function
@@ -40,8 +40,7 @@ Public MustInherit Class SqlDataTableBase
     Public Function DelAll() As Boolean
         SyncLock (Lock)
             Dim con = New SqlConnection(PlcConfig.ConnectionString)
-            Dim tmp = "delete from " + TableName
-            Dim com = New SqlCommand(tmp, con)
+            Dim com = New SqlCommand("delete from " + TableName, con)
             Try
                 con.Open()
                 com.ExecuteNonQuery()
