@@ -42,12 +42,12 @@ Public Class EFD_PulseValve
 
             If BytesToRead > 0 Then
                 Length = BytesToRead
-                Dim Date_Byte(Length - 1) As Byte
-                Read(Date_Byte, 0, Length)
+                Dim Data_Byte(Length - 1) As Byte
+                Read(Data_Byte, 0, Length)
 
-                For i As Integer = 0 To Date_Byte.Length - 1
+                For i As Integer = 0 To Data_Byte.Length - 1
                     ' Each byte becomes one character, which keeps ASCII replies intact.
-                    Ack_Str = Ack_Str & Chr(Date_Byte(i))
+                    Ack_Str = Ack_Str & Chr(Data_Byte(i))
                 Next i
 
             End If
@@ -579,7 +579,7 @@ E1:
             St.Reset()
             St.Start()
 
-            Var_WRITE = String.Format(CStr(CUInt(Value)), "00.00") & vbCrLf
+            Var_WRITE = String.Format(CStr(Value), "00.00") & vbCrLf
 
             For i As Integer = 0 To RepeatCount
 
@@ -597,7 +597,7 @@ E1:
 
                         ' The echo only has to contain the number's digits. A valid reply without
                         ' them ends the call at once with ALM set and no resend.
-                        If Return_Str.Contains(String.Format(CStr(CUInt(Value)), "00.00")) Then
+                        If Return_Str.Contains(String.Format(CStr(Value), "00.00")) Then
                             DispenseCount = Value
                             Status = True
                         Else
@@ -1091,7 +1091,7 @@ E1:
 
             ' For example, 300 is sent as "300PQ". The echo check is a substring test, so any
             ' reply containing those digits passes.
-            Var_WRITE = String.Format(CStr(CUInt(Value)), "0000") & "PQ" & vbCrLf
+            Var_WRITE = String.Format(CStr(Value), "0000") & "PQ" & vbCrLf
             For i As Integer = 0 To RepeatCount
 
                 Me.DiscardInBuffer()
@@ -1106,7 +1106,7 @@ E1:
                     If CRC_Return(Return_Str) Then
 
 
-                        If Return_Str.Contains(String.Format(CStr(CUInt(Value)), "0000")) Then
+                        If Return_Str.Contains(String.Format(CStr(Value), "0000")) Then
                             Stroke = Value
                             Status = True
                         Else
@@ -1160,7 +1160,7 @@ E1:
             St.Start()
 
             ' For example, 12 is sent as "12CV". The echo check is a substring test on the digits.
-            Var_WRITE = String.Format(CStr(CUInt(Value)), "0000") & "CV" & vbCrLf
+            Var_WRITE = String.Format(CStr(Value), "0000") & "CV" & vbCrLf
             For i As Integer = 0 To RepeatCount
 
                 Me.DiscardInBuffer()
@@ -1175,7 +1175,7 @@ E1:
                     If CRC_Return(Return_Str) Then
 
 
-                        If Return_Str.Contains(String.Format(CStr(CUInt(Value)), "0000")) Then
+                        If Return_Str.Contains(String.Format(CStr(Value), "0000")) Then
                             CloseVoltage = Value
                             Status = True
                         Else
@@ -1229,7 +1229,7 @@ E1:
             St.Start()
 
             ' Sent with the US suffix. For example, 250 is sent as "250US".
-            Var_WRITE = String.Format(CStr(CUInt(Value)), "00.00") & "US" & vbCrLf
+            Var_WRITE = String.Format(CStr(Value), "00.00") & "US" & vbCrLf
             For i As Integer = 0 To RepeatCount
 
                 Me.DiscardInBuffer()
@@ -1244,7 +1244,7 @@ E1:
                     If CRC_Return(Return_Str) Then
 
 
-                        If Return_Str.Contains(String.Format(CStr(CUInt(Value)), "00.00")) Then
+                        If Return_Str.Contains(String.Format(CStr(Value), "00.00")) Then
                             ' Stored divided by 1000, so sending 250 gives OpenRamp 0.25.
                             OpenRamp = Value / 1000
                             Status = True
@@ -1300,7 +1300,7 @@ E1:
 
             ' Sent with the UP suffix, for example "250UP". The stored CloseRamp is the value
             ' divided by 1000.
-            Var_WRITE = String.Format(CStr(CUInt(Value)), "00.00") & "UP" & vbCrLf
+            Var_WRITE = String.Format(CStr(Value), "00.00") & "UP" & vbCrLf
             For i As Integer = 0 To RepeatCount
 
                 Me.DiscardInBuffer()
@@ -1315,7 +1315,7 @@ E1:
                     If CRC_Return(Return_Str) Then
 
 
-                        If Return_Str.Contains(String.Format(CStr(CUInt(Value)), "00.00")) Then
+                        If Return_Str.Contains(String.Format(CStr(Value), "00.00")) Then
                             CloseRamp = Value / 1000
                             Status = True
                         Else
