@@ -930,10 +930,10 @@ Public Class RS485
             byteStr(1) = Addr
 
             byteStr(2) = Fun
-            byteStr(3) = CByte(CDbl("&H" & Mid(HexStr, 1, 2)))
-            byteStr(4) = CByte(CDbl("&H" & Mid(HexStr, 3, 2)))
-            byteStr(5) = CByte(CDbl("&H" & Mid(HexStr, 5, 2)))
-            byteStr(6) = CByte(CDbl("&H" & Mid(HexStr, 7, 2)))
+            byteStr(3) = CByte("&H" & Mid(HexStr, 1, 2))
+            byteStr(4) = CByte("&H" & Mid(HexStr, 3, 2))
+            byteStr(5) = CByte("&H" & Mid(HexStr, 5, 2))
+            byteStr(6) = CByte("&H" & Mid(HexStr, 7, 2))
 
             If CRC(byteStr) = False Then Return False '校验失败,不再访问设备
 

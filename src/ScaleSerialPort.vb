@@ -51,7 +51,7 @@ Public Class ScaleSerialPort
     End Enum
     Public Sub New()
         '初始端口
-        PortName = "COM" & 1
+        PortName = "COM1"
         '初始波特率
         BaudRate = 9600
         '初始数据位
